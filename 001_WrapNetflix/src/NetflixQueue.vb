@@ -164,7 +164,7 @@ Public Class DiscQueue
     ''' <summary>
     ''' Every removal ends in Refresh, so items and their positions are reloaded afterwards.
     ''' </summary>
-    Public Sub Remove(ByVal id As String, ByVal position As Integer?)
+    Public Overloads Sub Remove(ByVal id As String, ByVal position As Integer?)
         Dim cd As RestCall = NetflixUrls.DeleteUsersQueuesDisc(User, id, position)
         Dim r As String = User.Connection.RequestResource(cd, User)
         Refresh()
@@ -225,7 +225,7 @@ Public Class InstantQueue
         Refresh()
     End Sub
 
-    Public Sub Remove(ByVal id As String, ByVal position As Integer?)
+    Public Overloads Sub Remove(ByVal id As String, ByVal position As Integer?)
         Dim cd As RestCall = NetflixUrls.DeleteUsersQueuesInstant(User, id, position)
         Dim r As String = User.Connection.RequestResource(cd, User)
         Refresh()

@@ -28,7 +28,7 @@ Public Class User
     ''' <summary>
     ''' Gets the User Id for the current user
     ''' </summary>
-    Public ReadOnly Property UserId() As String
+    Public ReadOnly Property UserId() As String Implements IAccessToken.UserId
         Get
             Return Me.AccessToken.UserId
         End Get
@@ -364,7 +364,7 @@ Public Class User
         Dim rc As RestCall
         Do
             ' The loop ends on an empty response or once maxResults titles are collected.
-            rc = NetflixUrls.GetSimilars(titleId, min, maxResults)
+            rc = NetflixUrls.GetSimilars(titleId, min + displayedItems, maxResults)
             i = Connection.RequestXmlResource(rc, Me)
             If (i.Elements(similars_item).Count = 0) Then
                 'No more records found, we can exit early
