@@ -165,7 +165,8 @@ namespace MyNetFlix
                             {
                                 Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops");
                             }
-                            img2.Save(filebd, System.Drawing.Imaging.ImageFormat.Jpeg);
+                            using (FileStream saved = File.Create(filebd)) img2.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
+                            httpResBD.Close();
                         }
                     } //End of Backdrop
                     catch (Exception bde)
@@ -194,8 +195,9 @@ namespace MyNetFlix
                         }
                         if (!File.Exists(filel))
                         {
-                            img.Save(filel, System.Drawing.Imaging.ImageFormat.Jpeg);
+                            using (FileStream saved = File.Create(filel)) img.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
                         }
+                        bigres.Close();
                         // attempt counts successful downloads; it is compared with maxattempt only
                         // when a WebException reaches the outer handler.
                         attempt++;
@@ -223,8 +225,9 @@ namespace MyNetFlix
 
                     if (!File.Exists(file))
                     {
-                        img1.Save(file, System.Drawing.Imaging.ImageFormat.Jpeg);
+                        using (FileStream saved = File.Create(file)) img1.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
                     }
+                    httpRes.Close();
                     attempt++;
                 }
                 return true;

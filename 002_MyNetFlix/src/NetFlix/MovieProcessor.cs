@@ -10,7 +10,6 @@ using MediaPortal.GUI.Library;
 using MyNetFlix.Common;
 using MyNetFlix.Database;
 using MyNetFlix.NetFlix;
-using MyNetFlix.Dialogs;
 using WrapNetflix;
 
 
@@ -155,10 +154,10 @@ namespace MyNetFlix.NetFlix
                 // The large "L.jpg" cover is preferred, and the path falls back to the plain
                 // ".jpg" even if that file is missing too. CoverId is empty when the box-art step
                 // failed, so MovieId names the file instead.
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -264,10 +263,10 @@ namespace MyNetFlix.NetFlix
             
                 lItem.IconImage = icon; 
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -383,10 +382,10 @@ namespace MyNetFlix.NetFlix
                 lItem.IconImage = icon;
 
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -501,10 +500,10 @@ namespace MyNetFlix.NetFlix
 
                 lItem.IconImage = icon;
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -611,10 +610,10 @@ namespace MyNetFlix.NetFlix
 
                 lItem.IconImage = icon;
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -748,10 +747,10 @@ namespace MyNetFlix.NetFlix
 
                 lItem.IconImage = icon;
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -877,10 +876,10 @@ namespace MyNetFlix.NetFlix
                 lItem.IconImage = icon;
 
 
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
                 if (!File.Exists(LCover))
                 {
-                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
+                    lItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -897,9 +896,9 @@ namespace MyNetFlix.NetFlix
 
             try
             {
-                string cover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + info.CoverId + ".jpg";
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + info.CoverId + "L.jpg";
-                string bdCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\BackDrops\" + info.CoverId + "BD.jpg";
+                string cover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + info.CoverId + ".jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + info.CoverId + "L.jpg";
+                string bdCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops\" + info.CoverId + "BD.jpg";
 
                 if (info.CoverId != "")
                 {
@@ -1051,9 +1050,9 @@ namespace MyNetFlix.NetFlix
                 pItem.TVTag = movieInfo; 
                 A_boxArtUrl = A_boxArtUrl + movieInfo.CoverId + ".jpg";
 
-                string cover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + ".jpg";
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + "L.jpg";
-                string bdCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\BackDrops\" + movieInfo.CoverId + "BD.jpg";
+                string cover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + ".jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + "L.jpg";
+                string bdCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops\" + movieInfo.CoverId + "BD.jpg";
 
                 if (movieInfo.CoverId != "")
                 {
@@ -1073,7 +1072,7 @@ namespace MyNetFlix.NetFlix
 
                 if (!File.Exists(LCover))
                 {
-                    pItem.ThumbnailImage = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (movieInfo.CoverId != "" ? movieInfo.CoverId : movieInfo.MovieId) + ".jpg";
+                    pItem.ThumbnailImage = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (movieInfo.CoverId != "" ? movieInfo.CoverId : movieInfo.MovieId) + ".jpg";
                 }
                 else
                 {
@@ -1099,11 +1098,11 @@ namespace MyNetFlix.NetFlix
         {
             try
             {
-                string cover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + coverId + ".jpg";
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + coverId + "L.jpg";
+                string cover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + coverId + ".jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + coverId + "L.jpg";
                 // This folder is spelled "Backdrops", but every other path in this class uses
                 // "BackDrops". On a case-insensitive file system both name the same folder.
-                string bdCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Backdrops\" + coverId + "BD.jpg";
+                string bdCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Backdrops\" + coverId + "BD.jpg";
                 // On First Run show coverart to confirm search
                 if (bFirst)
                 {
@@ -1175,8 +1174,8 @@ namespace MyNetFlix.NetFlix
                 // The same cover naming used when building items: the CoverId (or the MovieId when
                 // CoverId is empty), then "L.jpg" for the large cover and "BD.jpg" for the
                 // backdrop.
-                string LCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
-                string bdCover = Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\BackDrops\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "BD.jpg";
+                string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "L.jpg";
+                string bdCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + "BD.jpg";
 
                 if (!File.Exists(bdCover))
                 {
@@ -1189,7 +1188,7 @@ namespace MyNetFlix.NetFlix
 
                 if (!File.Exists(LCover))
                 {
-                    GUIPropertyManager.SetProperty("#detailcover", Config.GetFolder(Config.Dir.Config) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg");
+                    GUIPropertyManager.SetProperty("#detailcover", Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + (info.CoverId != "" ? info.CoverId : info.MovieId) + ".jpg");
                 }
                 else
                 {
