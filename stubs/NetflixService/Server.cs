@@ -390,6 +390,8 @@ namespace NetflixService
                 status = 201;
                 return Status(201, "Created");
             }
+            // A ratings address takes no expand term, so its items always hold their formats.
+            query.Add(new KeyValuePair<string, string>("expand", "formats"));
             return new XElement("ratings", (Get(query, "title_refs") ?? "").Split(',').Where(r => Find(r) != null).Select(r => Item("ratings_item", Find(r), query,
                 new XElement("id", Api + "users/" + (string)user.Attribute("id") + "/ratings/title/" + (string)Find(r).Attribute("id")),
                 new XElement("predicted_rating", (string)user.Elements("recommendation").Where(e => (string)e.Attribute("title") == (string)Find(r).Attribute("id")).Select(e => e.Attribute("predicted")).FirstOrDefault() ?? (string)Find(r).Attribute("average")))));
