@@ -450,7 +450,7 @@ namespace NetflixService
 
         static XElement Category(string scheme, string label)
         {
-            return new XElement("category", new XAttribute("scheme", "http://api.netflix.com/categories/" + scheme), new XAttribute("label", label), new XAttribute("term", label));
+            return new XElement("category", new XAttribute("scheme", "http://api.netflix.com/categories/" + scheme), new XAttribute("label", label), new XAttribute("term", label), label);
         }
 
         static string Box(string size, string id)
