@@ -159,14 +159,15 @@ namespace MyNetFlix
                         {
                             HttpWebRequest httpReqBD = (HttpWebRequest)WebRequest.Create(bdurl);
                             httpReqBD.UserAgent = "Mozilla/5.0 (Windows; U; MSIE 7.0; Windows NT 6.0; en-US)";
-                            HttpWebResponse httpResBD = (HttpWebResponse)httpReqBD.GetResponse();
-                            img2 = System.Drawing.Image.FromStream(httpResBD.GetResponseStream());
-                            if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops"))
+                            using (HttpWebResponse httpResBD = (HttpWebResponse)httpReqBD.GetResponse())
                             {
-                                Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops");
+                                img2 = System.Drawing.Image.FromStream(httpResBD.GetResponseStream());
+                                if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops"))
+                                {
+                                    Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops");
+                                }
+                                using (FileStream saved = File.Create(filebd)) img2.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
                             }
-                            using (FileStream saved = File.Create(filebd)) img2.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
-                            httpResBD.Close();
                         }
                     } //End of Backdrop
                     catch (Exception bde)
@@ -186,18 +187,19 @@ namespace MyNetFlix
                         // most 200 ms.
                         bigreq.ReadWriteTimeout = Int32.Parse("200");
                         bigreq.UserAgent = "Mozilla/5.0 (Windows; U; MSIE 7.0; Windows NT 6.0; en-US)";
-                        HttpWebResponse bigres = (HttpWebResponse)bigreq.GetResponse();
-                        img = System.Drawing.Image.FromStream(bigres.GetResponseStream());
+                        using (HttpWebResponse bigres = (HttpWebResponse)bigreq.GetResponse())
+                        {
+                            img = System.Drawing.Image.FromStream(bigres.GetResponseStream());
 
-                        if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers"))
-                        {
-                            Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers");
+                            if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers"))
+                            {
+                                Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers");
+                            }
+                            if (!File.Exists(filel))
+                            {
+                                using (FileStream saved = File.Create(filel)) img.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
+                            }
                         }
-                        if (!File.Exists(filel))
-                        {
-                            using (FileStream saved = File.Create(filel)) img.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
-                        }
-                        bigres.Close();
                         // attempt counts successful downloads; it is compared with maxattempt only
                         // when a WebException reaches the outer handler.
                         attempt++;
@@ -215,19 +217,19 @@ namespace MyNetFlix
 
                     httpReq.UserAgent = "Mozilla/5.0 (Windows; U; MSIE 7.0; Windows NT 6.0; en-US)";
 
-                    HttpWebResponse httpRes = (HttpWebResponse)httpReq.GetResponse();
-
-                    img1 = System.Drawing.Image.FromStream(httpRes.GetResponseStream());
-                    if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers"))
+                    using (HttpWebResponse httpRes = (HttpWebResponse)httpReq.GetResponse())
                     {
-                        Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers");
-                    }
+                        img1 = System.Drawing.Image.FromStream(httpRes.GetResponseStream());
+                        if (!Directory.Exists(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers"))
+                        {
+                            Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers");
+                        }
 
-                    if (!File.Exists(file))
-                    {
-                        using (FileStream saved = File.Create(file)) img1.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
+                        if (!File.Exists(file))
+                        {
+                            using (FileStream saved = File.Create(file)) img1.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
+                        }
                     }
-                    httpRes.Close();
                     attempt++;
                 }
                 return true;
