@@ -20,12 +20,13 @@ namespace MyNetFlix
     public class WindowTests : IDisposable
     {
         readonly Server server = new Server(Settings.ConsumerKey, Settings.ConsumerSecret);
+        readonly string home = Path.Combine(Path.GetTempPath(), "mynetflix-" + Guid.NewGuid().ToString("N"));
         readonly string thumbs;
         GUIWindow window;
 
         public WindowTests()
         {
-            Config.Home = Path.Combine(Path.GetTempPath(), "mynetflix-" + Guid.NewGuid().ToString("N"));
+            Config.Home = home;
             thumbs = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\";
             WebRequest.DefaultWebProxy = new WebProxy("http://127.0.0.1:" + server.Port);
             window = Start("yes");
@@ -34,6 +35,8 @@ namespace MyNetFlix
         public void Dispose()
         {
             server.Dispose();
+            try { Directory.Delete(home, true); }
+            catch (IOException) { }
         }
 
         static GUIWindow Start(string input)
@@ -79,7 +82,7 @@ namespace MyNetFlix
         [Fact]
         public void ADeclinedSignInListsNothing()
         {
-            Config.Home += "-declined";
+            Config.Home = Path.Combine(home, "declined");
             window = Start("no");
             Assert.Equal(0, Facade.Count);
             Assert.False(File.Exists(Path.Combine(Config.GetFolder(Config.Dir.Config), "MyNetFlix.token")));
