@@ -132,7 +132,7 @@ namespace MyNetFlix
 
         IEnumerable<GUIListItem> Rows(DataSet set, int buttonIndex)
         {
-            return set.Tables[0].Rows.Cast<DataRow>().Select(row => processor.ProcessMovieInfo(buttonIndex, coverThreads, row)).ToList();
+            return set.Tables[0].Rows.Cast<DataRow>().Select(row => processor.ProcessMovieInfo(buttonIndex, coverThreads, row));
         }
 
         /// <summary>
@@ -183,7 +183,7 @@ namespace MyNetFlix
                     new SeriesProcessor().ShowEpisodes(episodes, info.ButtonIndex, coverThreads, info, ref facadeQueue);
                 }
                 else
-                    Show(episodes.Elements("catalog_title").Select(e => processor.ProcessSearchItem(CatalogTitle.ParseEntry(queue.Con, e), info.ButtonIndex, true, coverThreads, info)).ToList());
+                    Show(episodes.Elements("catalog_title").Select(e => processor.ProcessSearchItem(CatalogTitle.ParseEntry(queue.Con, e), info.ButtonIndex, true, coverThreads, info)));
             }
         }
     }
