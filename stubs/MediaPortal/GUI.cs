@@ -85,10 +85,7 @@ namespace MediaPortal.GUI.Library
         public int GetID { get; internal set; }
     }
 
-    public class GUIButtonControl : GUIControl
-    {
-        public string Label { get; set; }
-    }
+    public class GUIButtonControl : GUIControl { }
 
     public class GUISortButtonControl : GUIButtonControl { }
 
@@ -147,8 +144,8 @@ namespace MediaPortal.GUI.Library
                 int id = (int)control.Element("id");
                 switch ((string)control.Element("type"))
                 {
-                    case "button": controls[id] = new GUIButtonControl { Label = (string)control.Element("label") }; break;
-                    case "sortbutton": controls[id] = new GUISortButtonControl { Label = (string)control.Element("label") }; break;
+                    case "button": controls[id] = new GUIButtonControl(); break;
+                    case "sortbutton": controls[id] = new GUISortButtonControl(); break;
                     case "facadeview": controls[id] = new GUIFacadeControl(); break;
                     case "image": controls[id] = new GUIImage(); break;
                 }
