@@ -217,9 +217,8 @@ Public Class InstantQueue
     End Sub
 
     Public Overrides Sub Add(ByVal id As String, ByVal position As Integer?)
-        ' Only refreshes when never loaded, so after RefreshAvailable the post carries that list's
-        ' ETag.
-        If LastRefresh Is Nothing Then Refresh()
+        ' Refreshes first so the post carries the current ETag, as the disc queue does.
+        Me.Refresh()
         Dim cd As RestCall = NetflixUrls.PostUsersQueuesInstant(User, id, Nothing, position, ETag)
         Dim r As String = User.Connection.RequestResource(cd, User)
         Refresh()

@@ -394,7 +394,7 @@ OAuthUtility.UrlEncode(titleRef), "rating", rating.RatingString()))
             Dim universal As System.DateTime = value.Value.ToUniversalTime()
             ' The text carries no offset or "Z", so the server sees a bare UTC time such as
             ' "…T12:30:00". Its colons are encoded by the string overload.
-            Return AddTerm(base, term, universal.ToString("yyyy-MM-ddTHH:mm:ss"))
+            Return AddTerm(base, term, universal.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture))
         Else
             Return base
         End If
@@ -407,7 +407,7 @@ OAuthUtility.UrlEncode(titleRef), "rating", rating.RatingString()))
     Private Function AddTerm(base As String, term As String, value As DateTimeOffset?) As String
         If value.HasValue Then
             Dim universal As System.DateTimeOffset = value.Value.ToUniversalTime()
-            Return AddTerm(base, term, universal.ToString("yyyy-MM-ddTHH:mm:ss"))
+            Return AddTerm(base, term, universal.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture))
         Else
             Return base
         End If

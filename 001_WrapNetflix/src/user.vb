@@ -208,11 +208,11 @@ Public Class User
                 rtn.Add(New RentalHistoryItem(Connection, x))
                 ' This stops mid-page once the total reaches maxResults, so the result never
                 ' exceeds it even when a page holds more items.
-                If (rtn.Count >= maxResults) Then
+                If (maxResults >= 0 AndAlso rtn.Count >= maxResults) Then
                     Exit For
                 End If
             Next x
-            If (rtn.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso rtn.Count >= maxResults) Then
                 Exit Do
             End If
             ' The offset advances by the number of items this page actually returned, not by the
@@ -264,11 +264,11 @@ Public Class User
             End If
             For Each x As XElement In i.Elements(rental_history_item)
                 rtn.Add(New RentalHistoryItem(Connection, x))
-                If (rtn.Count >= maxResults) Then
+                If (maxResults >= 0 AndAlso rtn.Count >= maxResults) Then
                     Exit For
                 End If
             Next x
-            If (rtn.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso rtn.Count >= maxResults) Then
                 Exit Do
             End If
             ' The offset grows from startIndex by the count each page returned. Example:
@@ -306,7 +306,7 @@ Public Class User
         End If
         For Each y As XElement In x.Elements(recommendation)
             results.Add(New RecommendationItem(Connection, y))
-            If (results.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                 Exit For
             End If
         Next y
@@ -339,7 +339,7 @@ Public Class User
         End If
         For Each y As XElement In x.Elements(recommendation)
             results.Add(New RecommendationItem(Connection, y))
-            If (results.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                 Exit For
             End If
         Next y
@@ -372,11 +372,11 @@ Public Class User
             End If
             For Each x As XElement In i.Elements(similars_item)
                 results.Add(CatalogTitle.ParseEntry(Connection, x))
-                If (results.Count >= maxResults) Then
+                If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                     Exit For
                 End If
             Next x
-            If (results.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                 Exit Do
             End If
             displayedItems = displayedItems + i.Elements(similars_item).Count
@@ -409,11 +409,11 @@ Public Class User
             End If
             For Each x As XElement In i.Elements(similars_item)
                 results.Add(CatalogTitle.ParseEntry(Connection, x))
-                If (results.Count >= maxResults) Then
+                If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                     Exit For
                 End If
             Next x
-            If (results.Count >= maxResults) Then
+            If (maxResults >= 0 AndAlso results.Count >= maxResults) Then
                 Exit Do
             End If
             ' The offset advances by the count this page returned, starting from startIndex.
@@ -471,8 +471,7 @@ Public Class User
             ' message that is not XML makes Parse throw from inside this handler, and that
             ' exception replaces the original one.
             Dim code As XElement = XElement.Parse(ex.Message)
-            ' Only status 422 leads to a second attempt. Any other failure is caught here and the
-            ' method returns without raising it.
+            ' Only status 422 leads to a second attempt. Any other failure is raised again.
             If (code.Elements(status_code).Value = "422") Then
                 'user already has a rating for this title, change it instead
                 Dim ratingRows As RatingCollection = GetRatings(New List(Of String)(New String() {titleRef}))
@@ -481,6 +480,8 @@ Public Class User
                 ' the /title/actual/ form of the same reference.
                 c = NetflixUrls.PutUsersRatingsActual(rate.Id.Replace("/title/", "/title/actual/"), newRating.RatingEnum)
                 Dim yy As XElement = Connection.RequestXmlResource(c, Me)
+            Else
+                Throw
             End If
         End Try
     End Sub

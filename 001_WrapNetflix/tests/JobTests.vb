@@ -132,6 +132,8 @@ Public Class JobTests
         Assert.Equal(Titles(all.Take(6)), Titles(user.GetRentalHistory(RentalHistoryType.All, 6)))
         Assert.Equal(Titles(all.Skip(1).Take(6)), Titles(user.GetRentalHistory(RentalHistoryType.All, 1, 6)))
         Assert.Equal(Titles(all.Take(2)), Titles(user.GetRentalHistory(RentalHistoryType.All, 2)))
+        ' Negative one gives the entire set.
+        Assert.Equal(Titles(all), Titles(user.GetRentalHistory(RentalHistoryType.All, -1)))
     End Sub
 
     <Fact()> _
@@ -162,7 +164,8 @@ Public Class JobTests
 
         user.SetRating(Movies & "60000001", "3")
         user.SetRating(Movies & "60000006", "5")
-        user.SetRating(Movies & "99999999", "5")
+        Dim e As WebException = Assert.Throws(Of WebException)(Sub() user.SetRating(Movies & "99999999", "5"))
+        Assert.Equal("404", XElement.Parse(e.Message).Element("status_code").Value)
         ratings = user.GetRatings(refs)
         Assert.Equal("5|3", ratings(0).UserRating.ToString() & "|" & ratings(1).UserRating.ToString())
 
@@ -207,11 +210,11 @@ Public Class JobTests
         user.DiscQueue.Add(Movies & "60000004")
         Assert.Equal(6, user.DiscQueue.Count)
 
-        ' The instant queue posts with the ETag of its last load, which another add made stale.
+        ' So does the instant queue.
         Assert.Equal(3, user.InstantQueue.Count)
         other.InstantQueue.Add(Movies & "60000005")
-        Dim e As WebException = Assert.Throws(Of WebException)(Sub() user.InstantQueue.Add(Movies & "60000001"))
-        Assert.Equal("412", XElement.Parse(e.Message).Element("status_code").Value)
+        user.InstantQueue.Add(Movies & "60000001")
+        Assert.Equal(5, user.InstantQueue.Count)
     End Sub
 
 End Class

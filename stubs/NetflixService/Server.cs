@@ -464,12 +464,13 @@ namespace NetflixService
         }
 
         /// <summary>
-        /// One page: from start_index, max_results items, but never more than limit.
+        /// One page: from start_index, max_results items, but never more than limit; a negative
+        /// max_results counts as none given.
         /// </summary>
         static IEnumerable<T> Page<T>(IEnumerable<T> items, List<KeyValuePair<string, string>> query, int limit = 5)
         {
             int start, max;
-            return items.Skip(int.TryParse(Get(query, "start_index"), out start) ? start : 0).Take(Math.Min(limit, int.TryParse(Get(query, "max_results"), out max) ? max : 25));
+            return items.Skip(int.TryParse(Get(query, "start_index"), out start) ? start : 0).Take(Math.Min(limit, int.TryParse(Get(query, "max_results"), out max) && max >= 0 ? max : 25));
         }
 
         static DateTime Day(string days)
