@@ -117,13 +117,11 @@ namespace MyNetFlix
                                     if (nodeBD.InnerXml != "Nothing found.")
                                     {
                                         XmlNodeList nodesBDYear = nodeBD.SelectNodes("released");
-                                        if (nodesBDYear.Count > 0)
-                                            movieyear = nodesBDYear[0].InnerXml;
+                                        movieyear = nodesBDYear.Count > 0 ? nodesBDYear[0].InnerXml : "";
                                         // The year match compares the first four characters of
                                         // "released" with the requested year; a year of 0 or a
                                         // missing release date never matches, so no backdrop is
-                                        // found. movieyear is not reset per movie, so a movie
-                                        // without "released" reuses the previous movie's date.
+                                        // found.
                                         if (year > 0 && movieyear != "" && year == int.Parse(movieyear.Substring(0, 4)))
                                         {
                                             XmlNodeList bdNodes = nodeBD.SelectNodes("images");
@@ -167,6 +165,7 @@ namespace MyNetFlix
                                     Directory.CreateDirectory(Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\BackDrops");
                                 }
                                 using (FileStream saved = File.Create(filebd)) img2.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
+                                img2.Dispose();
                             }
                         }
                     } //End of Backdrop
@@ -199,6 +198,7 @@ namespace MyNetFlix
                             {
                                 using (FileStream saved = File.Create(filel)) img.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
                             }
+                            img.Dispose();
                         }
                         // attempt counts successful downloads; it is compared with maxattempt only
                         // when a WebException reaches the outer handler.
@@ -229,6 +229,7 @@ namespace MyNetFlix
                         {
                             using (FileStream saved = File.Create(file)) img1.Save(saved, System.Drawing.Imaging.ImageFormat.Jpeg);
                         }
+                        img1.Dispose();
                     }
                     attempt++;
                 }
@@ -282,6 +283,7 @@ namespace MyNetFlix
             // region outside the curve.
             path.AddArc(0, 0, cornerDiameter, cornerDiameter, 180, 90);
             gfxBitmap.FillPath(backgroundBrush, path);
+            path.Dispose();
 
             //Top Right
             path = new GraphicsPath();
@@ -289,6 +291,7 @@ namespace MyNetFlix
             path.AddLine(inputImage.Width, 0, inputImage.Width, cornerDiameter / 2);
             path.AddArc(inputImage.Width - cornerDiameter, 0, cornerDiameter, cornerDiameter, 270, 90);
             gfxBitmap.FillPath(backgroundBrush, path);
+            path.Dispose();
 
             //Bottom Left
             path = new GraphicsPath();
@@ -296,6 +299,7 @@ namespace MyNetFlix
             path.AddLine(0, inputImage.Height, cornerDiameter / 2, inputImage.Height);
             path.AddArc(0, inputImage.Height - cornerDiameter, cornerDiameter, cornerDiameter, 90, 90);
             gfxBitmap.FillPath(backgroundBrush, path);
+            path.Dispose();
 
             //Bottom Right
             path = new GraphicsPath();
@@ -305,6 +309,9 @@ namespace MyNetFlix
             path.AddLine(inputImage.Width, inputImage.Height - cornerDiameter / 2, inputImage.Width, inputImage.Height);
             path.AddArc(inputImage.Width - cornerDiameter, inputImage.Height - cornerDiameter, cornerDiameter, cornerDiameter, 0, 90);
             gfxBitmap.FillPath(backgroundBrush, path);
+            path.Dispose();
+            backgroundBrush.Dispose();
+            gfxBitmap.Dispose();
 
             return bitmap;
         }

@@ -147,6 +147,8 @@ namespace MyNetFlix
             string cover = thumbs + @"Covers\60000001L.jpg", backdrop = thumbs + @"BackDrops\60000001BD.jpg";
             WaitFor(cover);
             WaitFor(backdrop);
+            // Every title's cover arrives, not only the first few.
+            WaitFor(thumbs + @"Covers\60000009L.jpg");
             DateTime fetched = File.GetLastWriteTimeUtc(cover);
             Run("", "click 2", "select 0");
             Assert.Equal(cover, Facade[0].ThumbnailImage);

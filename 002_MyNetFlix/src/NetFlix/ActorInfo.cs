@@ -85,7 +85,7 @@ using MediaPortal.Dialogs;
            {
               // The name is only picked up if the "name" element comes before the filmography
               // link, because the method returns as soon as that link is found.
-              _name = dx.DocumentElement.InnerXml;
+              _name = dx.DocumentElement.InnerText;
            }
         }
         return null;

@@ -171,9 +171,9 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
-            // This runs even if building the item failed. In that case lItem may still hold the
-            // item from the previous call, and that stale item is returned.
+            // This runs even if building the item failed. In that case no item is returned.
             GetCovers(info, ref coverThread);
 
             return lItem;
@@ -279,6 +279,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
             GetCovers(info, ref coverThread);
 
@@ -399,6 +400,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessSearchItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
             GetCovers(info, ref coverThread);
 
@@ -517,6 +519,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessSearchItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
             GetCovers(info, ref coverThread);
 
@@ -626,6 +629,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessRecommendationItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
             GetCovers(info, ref coverThread);
             return lItem;
@@ -763,6 +767,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessRecommendationItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
             GetCovers(info, ref coverThread);
             return lItem;
@@ -824,7 +829,7 @@ namespace MyNetFlix.NetFlix
                 info.Type = "RecommendationItem";
 
                 // The stored flags must parse as "True" or "False", case-insensitively. Any other
-                // value, or an empty or unparsable releaseYear, throws and leaves lItem unset for
+                // value, or an empty or unparsable releaseYear, throws and no item is returned for
                 // this call.
                 info.IsDVD = bool.Parse(row["isDVD"].ToString());
                 info.IsBluRay = bool.Parse(row["isBluray"].ToString());
@@ -892,6 +897,7 @@ namespace MyNetFlix.NetFlix
             catch (Exception ex)
             {
                 MediaPortal.GUI.Library.Log.Error("MyNetFlix:ProcessItem: Error setting list item: " + ex.Message);
+                lItem = null;
             }
 
             try
@@ -1148,14 +1154,14 @@ namespace MyNetFlix.NetFlix
             {
                 info = (MovieInfo)item.TVTag;
 
-                // These button indexes clear runtime, rated and rating instead of filling them.
-                // Index 18 is the one ProcessTopPicks assigns. #starrating is not reset on this
-                // path, so it keeps the previous item's value.
+                // These button indexes clear runtime, rated, rating and stars instead of filling
+                // them. Index 18 is the one ProcessTopPicks assigns.
                 if(info.ButtonIndex == 8 || info.ButtonIndex == 10 || info.ButtonIndex == 31 || info.ButtonIndex == 32 || info.ButtonIndex == 33 || info.ButtonIndex == 18)
                 {
                     GUIPropertyManager.SetProperty("#movieruntime", "");
                     GUIPropertyManager.SetProperty("#movierated", "");
                     GUIPropertyManager.SetProperty("#movierating", "");
+                    GUIPropertyManager.SetProperty("#starrating", "");
                 }
                 else
                 {
@@ -1222,7 +1228,7 @@ namespace MyNetFlix.NetFlix
             }
             catch (Exception ex)
             {
-                Log.Info("MyNetFlixMain:item_OnItemSelected: Error Retreiving info for " + info.MovieId + " : Error" + ex.Message);
+                Log.Info("MyNetFlixMain:item_OnItemSelected: Error Retreiving info for " + (info != null ? info.MovieId : "") + " : Error" + ex.Message);
             }
         }
         #endregion

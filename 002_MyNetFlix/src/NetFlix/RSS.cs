@@ -169,7 +169,7 @@ using MediaPortal.Dialogs;
                 info.MovieId = info.CoverId;
                 lstMovies.Add(info);
               }
-              catch(Exception){}
+              catch(Exception ex){ Log.Error("MyNetFlix: GetTop: Error matching feed title " + x.InnerText + " : " + ex.Message); }
                
 		    }     
         return lstMovies;      

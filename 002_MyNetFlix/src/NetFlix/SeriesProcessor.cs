@@ -126,13 +126,12 @@ namespace MyNetFlix.NetFlix
                         catch (Exception extl)
                         {
                             MediaPortal.GUI.Library.Log.Error("MyNetFlix:ShowEpisodes: Error setting list item: " + extl.Message);
+                            // An episode whose item could not be built is not listed.
+                            continue;
                         }
 
                         try
                         {
-                            // If the try block above threw before a new item was made, item still
-                            // holds the previous episode's item or null. That item is then added
-                            // again, or Add fails and the error is logged.
                             if (strwatched.Contains(info.TitleRef))
                             {
                                 item.IsPlayed = true;
@@ -140,11 +139,11 @@ namespace MyNetFlix.NetFlix
                              lstQueue.Add(item);
                              items.Add(item);
                         
-                              // items[0] is always the first item this call added, so the first
-                              // episode is what gets published.
+                              // Until one is published, each added item is tried in turn, so the
+                              // first episode is what gets published.
                               if (bFirst)
                               {
-                                    GUIListItem first = items[0];
+                                    GUIListItem first = item;
                                     MovieInfo firstInfo = (MovieInfo)first.TVTag;
                                   SetFirst(firstInfo);
                                   
@@ -183,7 +182,7 @@ namespace MyNetFlix.NetFlix
         }
         catch (Exception t)
         {
-            Log.Info("MyNetFlixMain:seriesitem_OnItemSelected: Error Retreiving info for {0} : Error{1}" , info.MovieId , t.Message);
+            Log.Info("MyNetFlixMain:seriesitem_OnItemSelected: Error Retreiving info for {0} : Error{1}" , info != null ? info.MovieId : "" , t.Message);
         }
         }
         #region Private Methods
