@@ -25,7 +25,7 @@ Public Class AtHomeQueue
 
         ' With no etag element, Value yields Nothing, yet the setter still stamps LastRefresh, so
         ' the queue counts as loaded.
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ' Replaces the whole snapshot; nothing from earlier loads is kept.
         ItemsCore.Clear()
@@ -41,7 +41,7 @@ Public Class AtHomeQueue
         Dim e As XName = ns.GetName("etag")
         Dim ath As XName = ns.GetName("at_home_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(ath)
@@ -63,8 +63,6 @@ Public Class DiscQueue
 
     Public Overrides Sub Refresh()
 
-        Dim titleFormat As TitleExpansions = Nothing
-        ExtensionMethods.ToQueryParameter(titleFormat)
         Dim cd As RestCall = NetflixUrls.GetUsersQueuesDisc(User, _
                                        Nothing, 0, 500, Nothing, _
                                        TitleExpansions.Formats)
@@ -74,7 +72,7 @@ Public Class DiscQueue
         Dim e As XName = ns.GetName("etag")
         Dim q_item As XName = ns.GetName("queue_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(q_item)
@@ -94,7 +92,7 @@ Public Class DiscQueue
         Dim e As XName = ns.GetName("etag")
         Dim q_item As XName = ns.GetName("queue_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(q_item)
@@ -113,7 +111,7 @@ Public Class DiscQueue
         Dim e As XName = ns.GetName("etag")
         Dim q_item As XName = ns.GetName("queue_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(q_item)
@@ -126,7 +124,7 @@ Public Class DiscQueue
         ' result.
         Me.Refresh()
         Dim cd As RestCall = NetflixUrls.PostUsersQueuesDisc(User, id, Nothing, position, ETag)
-        Dim r As String = User.Connection.RequestResource(cd, User)
+        User.Connection.RequestResource(cd, User)
         Refresh()
     End Sub
 
@@ -153,10 +151,10 @@ Public Class DiscQueue
         ' 1 maps to BluRay and 0 to DVD; a negative value posts with neither a format nor an ETag.
         If discFormat >= 0 Then
             Dim cd As RestCall = NetflixUrls.PostUsersQueuesDisc(User, id, frmt, position, ETag)
-            Dim r As String = User.Connection.RequestResource(cd, User)
+            User.Connection.RequestResource(cd, User)
         Else
             Dim cd As RestCall = NetflixUrls.PostUsersQueuesDisc(User, id, Nothing, position, Nothing)
-            Dim r As String = User.Connection.RequestResource(cd, User)
+            User.Connection.RequestResource(cd, User)
         End If
         Refresh()
     End Sub
@@ -166,7 +164,7 @@ Public Class DiscQueue
     ''' </summary>
     Public Overloads Sub Remove(ByVal id As String, ByVal position As Integer?)
         Dim cd As RestCall = NetflixUrls.DeleteUsersQueuesDisc(User, id, position)
-        Dim r As String = User.Connection.RequestResource(cd, User)
+        User.Connection.RequestResource(cd, User)
         Refresh()
     End Sub
 
@@ -189,7 +187,7 @@ Public Class InstantQueue
         Dim e As XName = ns.GetName("etag")
         Dim q_item As XName = ns.GetName("queue_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(q_item)
@@ -208,7 +206,7 @@ Public Class InstantQueue
         Dim e As XName = ns.GetName("etag")
         Dim q_item As XName = ns.GetName("queue_item")
 
-        ETag = CType(X.Elements(e).Value, String)
+        ETag = X.Elements(e).Value
 
         ItemsCore.Clear()
         For Each Q As XElement In X.Elements(q_item)
@@ -220,13 +218,13 @@ Public Class InstantQueue
         ' Refreshes first so the post carries the current ETag, as the disc queue does.
         Me.Refresh()
         Dim cd As RestCall = NetflixUrls.PostUsersQueuesInstant(User, id, Nothing, position, ETag)
-        Dim r As String = User.Connection.RequestResource(cd, User)
+        User.Connection.RequestResource(cd, User)
         Refresh()
     End Sub
 
     Public Overloads Sub Remove(ByVal id As String, ByVal position As Integer?)
         Dim cd As RestCall = NetflixUrls.DeleteUsersQueuesInstant(User, id, position)
-        Dim r As String = User.Connection.RequestResource(cd, User)
+        User.Connection.RequestResource(cd, User)
         Refresh()
     End Sub
 
@@ -312,7 +310,7 @@ Public MustInherit Class Queue
             If ti.Position = position Then
                 ' Exit For is required: the removal ends in Refresh, which clears m_Items, and
                 ' continuing the For Each over the changed list would throw.
-                Remove(CType(ti, QueueItem))
+                Remove(ti)
                 Exit For
             End If
         Next
@@ -327,7 +325,7 @@ Public MustInherit Class Queue
 
         ' The id is used as the DELETE URL itself, so it must be the item's full resource address.
         Dim cd As RestCall = New RestCall(RestVerb.Delete, id)
-        Dim r As String = User.Connection.RequestResource(cd, User)
+        User.Connection.RequestResource(cd, User)
         Refresh()
     End Sub
 
@@ -364,7 +362,7 @@ Public MustInherit Class Queue
         If LastRefresh Is Nothing Then Refresh()
         ' Enumerates the live list; an Add, Remove or Refresh during the loop changes it and the
         ' next step throws.
-        Return CType(Me.ItemsCore.GetEnumerator, System.Collections.Generic.IEnumerator(Of QueueItem))
+        Return Me.ItemsCore.GetEnumerator
     End Function
 
     Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
@@ -384,8 +382,8 @@ Public Class QueueItem
     End Sub
 
     ''' <summary>
-    ''' Shadows the base Position. Read from the XML on each call, so it reflects the last refresh;
-    ''' a missing position element converts to 0.
+    ''' Read from the XML on each call, so it reflects the last refresh; a missing position element
+    ''' converts to 0.
     ''' </summary>
     Public Shadows ReadOnly Property Position() As Integer
         Get
@@ -399,7 +397,7 @@ Public Class QueueItem
         Get
             Dim ns As XNamespace = XNamespace.Get("")
             Dim i As XName = ns.GetName("id")
-            Return CType(Source.Elements(i).Value, String)
+            Return Source.Elements(i).Value
         End Get
     End Property
 
@@ -409,7 +407,7 @@ Public Class QueueItem
             Dim t As XName = ns.GetName("title")
             ' Reads the regular attribute of the title element; Nothing when the attribute is
             ' absent.
-            Return CType(Source.Elements(t).@regular, String)
+            Return Source.Elements(t).@regular
         End Get
     End Property
 

@@ -20,12 +20,9 @@ Public Class RentalHistoryItem
         Get
             Dim ns As XNamespace = XNamespace.Get("")
             Dim v As XName = ns.GetName("viewed_time")
-            Dim TS As TimeSpan
             ' Expects d.hh:mm:ss text, so "01:30:00" is 90 minutes while a bare "5400" is 5400
             ' days. A missing element throws ArgumentNullException.
-            TS = TimeSpan.Parse(CType(Source.Elements(v).Value, String))
-            Return TS
-
+            Return TimeSpan.Parse(Source.Elements(v).Value)
         End Get
     End Property
 
@@ -34,7 +31,7 @@ Public Class RentalHistoryItem
             Dim ns As XNamespace = XNamespace.Get("")
             Dim t As XName = ns.GetName("title")
             ' Nothing when the title element has no episode_short attribute.
-            Return CType(Source.Elements(t).@episode_short, String)
+            Return Source.Elements(t).@episode_short
         End Get
     End Property
 

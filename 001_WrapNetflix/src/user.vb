@@ -146,9 +146,6 @@ Public Class User
         Dim preferred_formats As XName = ns.GetName("preferred_formats")
         Dim category As XName = ns.GetName("category")
 
-        Dim recommendations As New List(Of RecommendationItem)
-        Dim displayedItems As Integer = 0
-
         Dim c As RestCall = NetflixUrls.GetUsers(Me)
         Dim x As XElement = Connection.RequestXmlResource(c, Me)
         ' A new list replaces the old one on each call, so repeated refreshes don't pile up
@@ -310,7 +307,6 @@ Public Class User
                 Exit For
             End If
         Next y
-        displayedItems = displayedItems + x.Elements(recommendation).Count
 
         Return New RecommendationCollection(results)
     End Function
@@ -343,7 +339,6 @@ Public Class User
                 Exit For
             End If
         Next y
-        displayedItems = displayedItems + x.Elements(recommendation).Count
 
         Return New RecommendationCollection(results)
     End Function
@@ -465,7 +460,7 @@ Public Class User
         ' so when no rating exists this order costs a single request.
         Dim c As RestCall = NetflixUrls.PostUsersRatingsActual(Me, titleRef, newRating.RatingEnum)
         Try
-            Dim y As XElement = Connection.RequestXmlResource(c, Me)
+            Connection.RequestXmlResource(c, Me)
         Catch ex As Exception
             ' The connection is expected to raise failures whose Message is the XML error body. A
             ' message that is not XML makes Parse throw from inside this handler, and that
@@ -479,7 +474,7 @@ Public Class User
                 ' The Id returned by GetRatings uses the /title/ path, while the update call needs
                 ' the /title/actual/ form of the same reference.
                 c = NetflixUrls.PutUsersRatingsActual(rate.Id.Replace("/title/", "/title/actual/"), newRating.RatingEnum)
-                Dim yy As XElement = Connection.RequestXmlResource(c, Me)
+                Connection.RequestXmlResource(c, Me)
             Else
                 Throw
             End If
