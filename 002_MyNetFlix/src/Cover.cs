@@ -184,7 +184,7 @@ namespace MyNetFlix
                         HttpWebRequest bigreq = (HttpWebRequest)WebRequest.Create(bigurl);
                         // ReadWriteTimeout is in milliseconds, so reading the body may take at
                         // most 200 ms.
-                        bigreq.ReadWriteTimeout = Int32.Parse("200");
+                        bigreq.ReadWriteTimeout = 200;
                         bigreq.UserAgent = "Mozilla/5.0 (Windows; U; MSIE 7.0; Windows NT 6.0; en-US)";
                         using (HttpWebResponse bigres = (HttpWebResponse)bigreq.GetResponse())
                         {
@@ -213,7 +213,7 @@ namespace MyNetFlix
                 if (!File.Exists(file) && !File.Exists(filel))
                 {
                     HttpWebRequest httpReq = (HttpWebRequest)WebRequest.Create(url);
-                    httpReq.ReadWriteTimeout = Int32.Parse("200");
+                    httpReq.ReadWriteTimeout = 200;
 
                     httpReq.UserAgent = "Mozilla/5.0 (Windows; U; MSIE 7.0; Windows NT 6.0; en-US)";
 

@@ -50,11 +50,7 @@ namespace MyNetFlix
         protected DateTime _dvdAvailable;
         protected DateTime _blurayAvailable;
         protected string _trailer = "";
-        /// <summary>
-        /// The field name is misspelled, but only the Availability property exposes it, so renaming
-        /// the field changes nothing outside this class.
-        /// </summary>
-        protected string _availablility = "";
+        protected string _availability = "";
 
 		public string Id 
 		{ 
@@ -91,11 +87,7 @@ namespace MyNetFlix
 			get { return _title; }
 			set { _title = value; }
 		}
-		/// <summary>
-		/// The property name Descripton is spelled this way; renaming it breaks every caller that
-		/// uses it.
-		/// </summary>
-		public string Descripton 
+		public string Description 
 		{ 
 			get { return _description; }
 			set { _description = value; }
@@ -215,8 +207,8 @@ namespace MyNetFlix
         }
         public string Availability
         {
-            get { return _availablility; }
-            set { _availablility = value; }
+            get { return _availability; }
+            set { _availability = value; }
         }
 	}
 }

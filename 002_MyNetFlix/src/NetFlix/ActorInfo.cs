@@ -46,12 +46,10 @@ using MediaPortal.Dialogs;
       /// </summary>
       public DataSet GetMovies()
       {
-        WrapNetflix.CatalogTitle ctitle = null;
         NetFlixQueue queue = new NetFlixQueue();
-        ctitle = queue.Con.Catalog.GetFullTitle(_actorId);
+        WrapNetflix.CatalogTitle ctitle = queue.Con.Catalog.GetFullTitle(_actorId);
         
         MyNetFlix.info.mynetflix.MyNetFlix service = new MyNetFlix.info.mynetflix.MyNetFlix();
-        DataSet dsfinal = new DataSet();
         // Each child node is reparsed as its own document, so a bare text node makes LoadXml
         // throw.
         foreach (var element in ctitle.Source.Nodes())
@@ -74,8 +72,7 @@ using MediaPortal.Dialogs;
                        // the indexer returns null and .Value throws.
                        list[i] = seriesnodes[i].Attributes["href"].Value;
                  }
-                 dsfinal = service.GetArrayFormats(list);
-                 return dsfinal;
+                 return service.GetArrayFormats(list);
                }
              }
              

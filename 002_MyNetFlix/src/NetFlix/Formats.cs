@@ -52,7 +52,7 @@ namespace MyNetFlix.NetFlix
 
         MovieInfo movieFormat;
 
-        foreach (WrapNetflix.QueueItem item in (WrapNetflix.Queue)nfQueue.GetDiscQueue())
+        foreach (WrapNetflix.QueueItem item in nfQueue.GetDiscQueue())
         {
           string movieFormatString;
 
@@ -63,7 +63,7 @@ namespace MyNetFlix.NetFlix
           {
             // A failed fetch is logged and the default MovieInfo is still added, so MovieFormats
             // keeps one entry per queue item in queue order.
-            movieFormatString = ((WrapNetflix.CatalogTitle)item).FormatsLink.Fetch();
+            movieFormatString = item.FormatsLink.Fetch();
 
             // An empty reply leaves all three flags at their defaults.
             if (movieFormatString != "")

@@ -43,7 +43,7 @@ namespace MyNetFlix.NetFlix
                 // The short id is everything after the last '/'. A URL ending in "/12345" gives
                 // "12345", and an id with no '/' is kept whole.
                 itemId = item.Id.Remove(0, item.Id.LastIndexOf("/") + 1);
-                coverURL = ((CatalogTitle)item).get_BoxArt(BoxArtSize.Large).AbsoluteUri;
+                coverURL = item.get_BoxArt(BoxArtSize.Large).AbsoluteUri;
                 // The cover id is the file name without its extension.
                 // ".../boxshots/large/60031236.jpg" gives "60031236". If this throws, coverId
                 // stays "" and the thumbnail path falls back to MovieId.
@@ -52,10 +52,10 @@ namespace MyNetFlix.NetFlix
                 info.Id = item.Id;
                 info.CoverId = coverId;
 
-                if ((((CatalogTitle)item).EpisodesLink) != null)
+                if ((item.EpisodesLink) != null)
                 {
                     info.HasEpisodes = true;
-                    info.EpisodesLink = ((CatalogTitle)item).EpisodesLink.Id;
+                    info.EpisodesLink = item.EpisodesLink.Id;
                 }
 
                 info.Trailer = data.GetTrailer(item.Title);
@@ -75,7 +75,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.Type = item.GetType().Name;
                 info.TitleRef = item.TitleRef;
@@ -121,13 +121,13 @@ namespace MyNetFlix.NetFlix
                 // never built.
                 if (bDVDQueue)
                 {
-                    if (item.DeliveryFormats[0].ToString() == "DVD" && info.IsInstant == false)
+                    if (item.DeliveryFormats[0] == "DVD" && info.IsInstant == false)
                         icon = "dvd.png";
-                    else if (item.DeliveryFormats[0].ToString() == "DVD" && info.IsInstant == true)
+                    else if (item.DeliveryFormats[0] == "DVD" && info.IsInstant == true)
                         icon = "dvd_instant.png";
-                    else if (item.DeliveryFormats[0].ToString() == "Blu-ray" && info.IsInstant == true)
+                    else if (item.DeliveryFormats[0] == "Blu-ray" && info.IsInstant == true)
                         icon = "bluray_instant.png";
-                    else if (item.DeliveryFormats[0].ToString() == "Blu-ray" && info.IsInstant == false)
+                    else if (item.DeliveryFormats[0] == "Blu-ray" && info.IsInstant == false)
                         icon = "bluray.png";
                 }
                 else
@@ -213,7 +213,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.Type = item.GetType().Name;
                 info.TitleRef = item.TitleRef;
@@ -333,7 +333,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.TitleRef = item.TitleRef;
                 info.MovieRating = item.AverageRating.ToString();
@@ -395,7 +395,6 @@ namespace MyNetFlix.NetFlix
 
                 lItem.OnItemSelected += new MediaPortal.GUI.Library.GUIListItem.ItemSelectedHandler(item_OnItemSelected);
                 lItem.TVTag = info;
-                lItem.TVTag = info;
             }
             catch (Exception ex)
             {
@@ -451,7 +450,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.TitleRef = item.TitleRef;
                 info.MovieRating = item.AverageRating.ToString();
@@ -514,7 +513,6 @@ namespace MyNetFlix.NetFlix
 
                 lItem.OnItemSelected += new MediaPortal.GUI.Library.GUIListItem.ItemSelectedHandler(item_OnItemSelected);
                 lItem.TVTag = info;
-                lItem.TVTag = info;
             }
             catch (Exception ex)
             {
@@ -562,7 +560,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.Type = item.GetType().Name;
                 info.TitleRef = item.TitleRef;
@@ -673,7 +671,7 @@ namespace MyNetFlix.NetFlix
                 info.IsInstant = false;
 
                 // get dvd formats
-                GetDvdFormats(((NetflixResource)item).Source.ToString(), ((NetflixResource)item.FormatsLink).Source.ToString(), ref info);
+                GetDvdFormats(item.Source.ToString(), item.FormatsLink.Source.ToString(), ref info);
 
                 info.Type = item.GetType().Name;
                 info.TitleRef = item.TitleRef;
@@ -933,8 +931,7 @@ namespace MyNetFlix.NetFlix
         /// </summary>
         public GUIListItem ProcessActorInfo(XmlNode xNode)
         { 
-            ActorInfo info;
-            info = new ActorInfo(); // create new item and add it to the list 
+            ActorInfo info = new ActorInfo(); // create new item and add it to the list 
             lItem = new GUIListItem(xNode["name"].InnerText);
             info.ActorID = xNode["id"].InnerText;
             lItem.TVTag = info;
@@ -1031,7 +1028,7 @@ namespace MyNetFlix.NetFlix
             try
             {
                 GUIListItem pItem = new GUIListItem(movieInfo.Title);
-                string A_boxArtUrl = "http://cdn-3.nflximg.com/us/boxshots/large/";
+                string boxArtUrl = "http://cdn-3.nflximg.com/us/boxshots/large/";
                 string icon = "";
                 #region Set Icon
                 if (movieInfo.IsDVD == true && movieInfo.IsBluRay == true && movieInfo.IsInstant == true)
@@ -1054,7 +1051,7 @@ namespace MyNetFlix.NetFlix
                 movieInfo.Trailer = data.GetTrailer(movieInfo.Title);
                 pItem.OnItemSelected += new MediaPortal.GUI.Library.GUIListItem.ItemSelectedHandler(item_OnItemSelected);
                 pItem.TVTag = movieInfo; 
-                A_boxArtUrl = A_boxArtUrl + movieInfo.CoverId + ".jpg";
+                boxArtUrl = boxArtUrl + movieInfo.CoverId + ".jpg";
 
                 string cover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + ".jpg";
                 string LCover = Config.GetFolder(Config.Dir.Thumbs) + @"\MyNetFlix\Covers\" + movieInfo.CoverId + "L.jpg";
@@ -1069,7 +1066,7 @@ namespace MyNetFlix.NetFlix
                         // falls back to the plain ".jpg".
                         if (!File.Exists(bdCover) || !File.Exists(cover))
                         {
-                            this.cover.getCover(A_boxArtUrl, movieInfo.CoverId, true, movieInfo.Title, movieInfo.Year);
+                            this.cover.getCover(boxArtUrl, movieInfo.CoverId, true, movieInfo.Title, movieInfo.Year);
                             coverThread.Add(this.cover.startThread);
                         }
                     }

@@ -26,7 +26,7 @@ using MediaPortal.Dialogs;
         
         private const string RSSTop100 = "http://rss.netflix.com/Top100RSS";
         private const string RSSTop25Action="http://rss.netflix.com/Top25RSS?gid=296";
-        private const string RSSTop25Animae="http://rss.netflix.com/Top25RSS?gid=623";
+        private const string RSSTop25Anime="http://rss.netflix.com/Top25RSS?gid=623";
         private const string RSSTop25Bluray="http://rss.netflix.com/Top25RSS?gid=2444";
         private const string RSSTop25Children="http://rss.netflix.com/Top25RSS?gid=302";
         private const string RSSTop25Classics="http://rss.netflix.com/Top25RSS?gid=306";
@@ -65,7 +65,7 @@ using MediaPortal.Dialogs;
                  GetWebPage(RSSTop25Action,out strWebData);
                 break;
             case 2:
-                GetWebPage(RSSTop25Animae,out strWebData);
+                GetWebPage(RSSTop25Anime,out strWebData);
                 break;
             case 3:
                 GetWebPage(RSSTop25Bluray,out strWebData);
@@ -131,13 +131,11 @@ using MediaPortal.Dialogs;
         XmlNodeList links = doDoc.SelectNodes("/rss/channel/item/link");
           
         List<string> strtitlerefs = new List<string>();
-        Cover cCover = new Cover();
-        ArrayList aThreads = new ArrayList();
         foreach(XmlNode x in  links)
         {
             // Keeps the text after the last '/', so a link ending in ".../movies/12345" gives
             // "12345". With no '/', LastIndexOf returns -1 and the whole link is kept.
-            strtitlerefs.Add(x.InnerText.ToString().Substring(x.InnerText.LastIndexOf("/") + 1, x.InnerText.Length - (x.InnerText.LastIndexOf("/") + 1)));
+            strtitlerefs.Add(x.InnerText.Substring(x.InnerText.LastIndexOf("/") + 1, x.InnerText.Length - (x.InnerText.LastIndexOf("/") + 1)));
         }
         
         MyNetFlix.info.mynetflix.MyNetFlix service = new MyNetFlix.info.mynetflix.MyNetFlix();
@@ -146,7 +144,6 @@ using MediaPortal.Dialogs;
         // The primary key on column 0 lets Rows.Find look rows up by title. Adding it throws if
         // the service returns duplicate titles in that column.
         ds.Tables[0].Constraints.Add("pk_Movie_Title", ds.Tables[0].Columns[0], true);
-        System.Data.DataSet dsResults = new DataSet();
         
         List<MovieInfo> lstMovies = new List<MovieInfo>();
         

@@ -32,11 +32,10 @@ namespace MyNetFlix.NetFlix
       {
          List<GUIListItem> items = new List<GUIListItem>();
       
-        List<string> strwatched = new List<string>();
         MyNetFlix.Database.MyNetFlixData m_db = new MyNetFlix.Database.MyNetFlixData();
    
         // Read once per call. An episode counts as watched when its TitleRef appears in this list.
-        strwatched = m_db.GetWatchedMovies();
+        List<string> strwatched = m_db.GetWatchedMovies();
         m_db.Dispose();
         try
         {
@@ -143,9 +142,7 @@ namespace MyNetFlix.NetFlix
                               // first episode is what gets published.
                               if (bFirst)
                               {
-                                    GUIListItem first = item;
-                                    MovieInfo firstInfo = (MovieInfo)first.TVTag;
-                                  SetFirst(firstInfo);
+                                  SetFirst(info);
                                   
                               }
                         }
